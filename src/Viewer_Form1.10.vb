@@ -21,7 +21,7 @@ Partial Public Class Viewer_Form1
                     If IO.Directory.Exists(Einstellungen.AufzeichnungOrdner) Then
                         ' Matches only recordings whose name starts with the ID followed by a
                         ' space.
-                        For Each datei In IO.Directory.GetFiles(Einstellungen.AufzeichnungOrdner, id & " *.mp4")
+                        For Each datei As String In IO.Directory.GetFiles(Einstellungen.AufzeichnungOrdner, id & " *.mp4")
                             IO.File.Delete(datei)
                         Next
                     End If

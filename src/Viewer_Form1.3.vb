@@ -46,12 +46,12 @@ Partial Public Class Viewer_Form1
                 ' Text search covers only the first four fields.
                 If Not (id.ToString.Contains(eingabe.Replace(" ", "")) OrElse eintrag.Take(4).Any(Function(wort) wort.Contains(eingabe))) Then Continue For
             Else
-                ' AndAlso binds tighter than OrElse. Filter 3 shows only live entries, 2 only
-                ' favourites, and 1 favourites or known ids. Any other value shows all. A search
+                ' AndAlso binds tighter than OrElse. Filter 4 shows only live entries, 3 only
+                ' favourites, and 2 favourites or known ids. Any other value shows all. A search
                 ' bypasses the filter.
-                If Einstellungen.Filter = 3 AndAlso Not live OrElse
-                   Einstellungen.Filter = 2 AndAlso Not favorit OrElse
-                   Einstellungen.Filter = 1 AndAlso Not favorit AndAlso Not Bekannt.Contains(id.ToString) Then Continue For
+                If Einstellungen.Filter = 4 AndAlso Not live OrElse
+                   Einstellungen.Filter = 3 AndAlso Not favorit OrElse
+                   Einstellungen.Filter = 2 AndAlso Not favorit AndAlso Not Bekannt.Contains(id.ToString) Then Continue For
             End If
             eintraege.Add((eintrag, online, kontakt, favorit, id))
         Next

@@ -234,8 +234,8 @@ Partial Public Class Viewer_Form1
     ' Aufklappen der Listen-Kontextmenüs
     Private Sub ListenMenue_Opening(sender As Object, e As EventArgs) Handles ListenMenue.Opening
         For index As Integer = 0 To FilterPunkte.Length - 1
-            ' A menu item's position in FilterPunkte matches the stored filter number.
-            FilterPunkte(index).Checked = Einstellungen.Filter = index
+            ' A menu item's position in FilterPunkte is the stored filter number less one.
+            FilterPunkte(index).Checked = Einstellungen.Filter = index + 1
         Next
         ' Vorhandene Aufzeichnungen des gewählten Kunden auflisten
         MnuAufzeichnungen.DropDownItems.Clear()

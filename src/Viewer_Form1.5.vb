@@ -7,15 +7,6 @@ Partial Public Class Viewer_Form1
     Inherits Form
     Implements IMessageFilter
 
-    <DllImport("user32.dll")>
-    Private Shared Function GetClipboardSequenceNumber() As UInteger
-    End Function
-    <DllImport("user32.dll")>
-    Private Shared Function CallNextHookEx(haken As IntPtr, code As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr
-    End Function
-    <DllImport("user32.dll")>
-    Private Shared Function GetAsyncKeyState(taste As Integer) As Short
-    End Function
 
     Private Sub RollTakt_Tick(sender As Object, e As EventArgs) Handles RollTakt.Tick
         ' Edge scrolling runs only while connected and while this window is active.
@@ -286,7 +277,7 @@ Partial Public Class Viewer_Form1
                                   DateiKanal.Write(Bildschirm)
                                   ' This is seconds since system start; 0 is sent if the value
                                   ' does not fit a UInteger.
-                                  Dim StartSekunden = Environment.TickCount64 \ 1000
+                                  Dim StartSekunden = Stopwatch.GetTimestamp \ Stopwatch.Frequency
                                   DateiKanal.Write(If(StartSekunden < UInteger.MaxValue, CUInt(StartSekunden), 0))
                                   For Each Pfad In pfade
                                       DateiKanal.Write(Path.GetFileName(Pfad))

@@ -59,7 +59,7 @@ Partial Public Class Viewer_Form1
                 Raster.Refresh()
 
                 ' 16 random bytes give a 32-character hex session code.
-                SitzungsCode = Convert.ToHexString(Security.Cryptography.RandomNumberGenerator.GetBytes(16))
+                Dim Zufall(15) As Byte : System.Security.Cryptography.RandomNumberGenerator.Create.GetBytes(Zufall) : SitzungsCode = BitConverter.ToString(Zufall).Replace("-", "")
                 If ZielLokal Then LanWunsch = JsonSerializer.SerializeToUtf8Bytes(New With {.port = UnserePort, .von = Einstellungen.SupporterName, .fingerabdruck = Zertifikat.GetCertHashString(HashAlgorithmName.SHA256), .code = SitzungsCode})
                 FortschrittZeigen(0.15, If(ZielLokal, $"Rufe {ZielName} im lokalen Netz ...", "Sende die Anfrage an den Vermittlungsserver ..."))
 

@@ -101,7 +101,7 @@ Partial Public Class Viewer_Form1
     Private ReadOnly VorRouter As New ConcurrentDictionary(Of IPAddress, INatDevice)
     Private Schreiber As BinaryWriter
     'Zertifikat erzeugen (muss PFX-Format sein, ansonsten geht Windows-Export nicht)
-    Private ReadOnly Zertifikat As X509Certificate2 = X509CertificateLoader.LoadPkcs12(New CertificateRequest("CN=FenviLor Viewer", ECDsa.Create(ECCurve.NamedCurves.nistP256), HashAlgorithmName.SHA256).CreateSelfSigned(Now.AddDays(-1), Now.AddYears(AnzahlPorts)).Export(X509ContentType.Pfx), Nothing, X509KeyStorageFlags.DefaultKeySet, Nothing)
+    Private ReadOnly Zertifikat As X509Certificate2 = New EigenesZertifikat("CN=FenviLor Viewer", AnzahlPorts)
     Private SitzungsCode As String
     Private Getrennt As Boolean
     Private UeberRelay As Boolean                   'Weiß, über welche Route wir verbinden
