@@ -26,7 +26,7 @@ Partial Public Class Viewer_Form1
         For Each Bilddatei In IO.Directory.GetFiles(VorschauOrdner, "*.jpg") : Bekannt.Add(IO.Path.GetFileNameWithoutExtension(Bilddatei)) : Next
         ListenMenue.Items.Add(New ToolStripSeparator)
         ReDim FilterPunkte(3)
-        For i = 0 To 3
+        For Each i In Enumerable.Range(0, 4)
             FilterPunkte(i) = ListenMenue.Items.Add({"Alle anzeigen", "Nur bekannte und Favoriten", "Nur Favoriten", "Nur lokale Clients"}(i), Nothing, Sub(snd, ea)
                                                                                                                                                        Einstellungen.Filter = i + 1
                                                                                                                                                        ListeFuellen(snd, ea)

@@ -1,5 +1,7 @@
 Imports System.Threading
 
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ' Startet das Hauptfenster wie Sub Main auf einem eigenen Thread mit eigener Nachrichtenschleife
 Public Class Fenster
     Implements IDisposable
@@ -7,17 +9,31 @@ Public Class Fenster
     ' ApplicationData der Tests: ein eigener Ordner statt dem des Benutzers
     Public Shared ReadOnly Ordner As String = EigenerOrdner()
     Public Form As PribeNix.Viewer_Form1
-    Private ReadOnly Faden As Thread
+
+    ' Alle Fenster laufen auf einem Thread mit einer Nachrichtenschleife, wie unter Sub Main
+    Private Shared ReadOnly Schleife As Control = SchleifeStarten()
+
+    Private Shared Function SchleifeStarten() As Control
+        Dim steuer As Control = Nothing, bereit As New ManualResetEventSlim
+        Dim faden As New Thread(Sub()
+                                    steuer = New Control
+                                    steuer.CreateControl()
+                                    bereit.Set()
+                                    Application.Run()
+                                End Sub) With {.IsBackground = True}
+        faden.SetApartmentState(ApartmentState.STA)
+        faden.Start()
+        bereit.Wait()
+        Return steuer
+    End Function
 
     Public Sub New()
         Dim bereit As New ManualResetEventSlim
-        Faden = New Thread(Sub()
-                               Form = New PribeNix.Viewer_Form1
-                               AddHandler Form.Shown, Sub() bereit.Set()
-                               Application.Run(Form)
-                           End Sub)
-        Faden.SetApartmentState(ApartmentState.STA)
-        Faden.Start()
+        Schleife.Invoke(New MethodInvoker(Sub()
+                                              Form = New PribeNix.Viewer_Form1
+                                              AddHandler Form.Shown, Sub() bereit.Set()
+                                              Form.Show()
+                                          End Sub))
         Assert.True(bereit.Wait(30000), "Das Fenster ist nicht erschienen.")
     End Sub
 
@@ -32,7 +48,6 @@ Public Class Fenster
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Not Form.IsDisposed Then Form.Invoke(Sub() Form.Close())
-        Faden.Join(30000)
+        Form.Invoke(New MethodInvoker(Sub() Form.Close()))
     End Sub
 End Class
