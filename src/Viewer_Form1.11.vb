@@ -1,4 +1,5 @@
 Imports System.Net.Sockets
+Imports System.Security.Cryptography.X509Certificates
 Imports Mono.Nat
 
 Partial Public Class Viewer_Form1
@@ -70,16 +71,25 @@ Partial Public Class Viewer_Form1
         Throw New NotImplementedException("Vermittlung: issue #7")
     End Function
 
+    ' Gefundener Router: der, auf den der Portweiterleitungstest unter seiner Adresse wartet, sonst der eigene
     Private Sub UPnP_auto(sender As Object, e As DeviceEventArgs)
-        Throw New NotImplementedException("UPnP: issue #7")
+        Dim adresse = e.Device.DeviceEndpoint.Address
+        If VorRouter.ContainsKey(adresse) Then VorRouter(adresse) = e.Device Else Router = e.Device
     End Sub
 
+    ' Eine Kachel ist ein Client, wenn sie alle Felder bis zum gefragten hat und eine ID (der Platzhalter hat keine)
     Private Function CHSteckdose(eintrag As String(), feld As Integer) As Boolean
-        Throw New NotImplementedException("Serverliste: issue #7")
+        Return eintrag.Length > feld AndAlso eintrag(4) <> ""
     End Function
 
+    ' Die geladene neue Version trägt eine gültige Authenticode-Signatur von torlevia.at Software OG
     Private Function neu_korrekt_signiert() As Boolean
-        Throw New NotImplementedException("Update: issue #7")
+        Try
+            Dim signierer As New X509Certificate2(X509Certificate.CreateFromSignedFile(Application.ExecutablePath & ".neu"))
+            Return signierer.GetNameInfo(X509NameType.SimpleName, False) = "torlevia.at Software OG" AndAlso signierer.Verify()
+        Catch
+            Return False
+        End Try
     End Function
 
 End Class
