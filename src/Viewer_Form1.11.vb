@@ -19,36 +19,106 @@ Partial Public Class Viewer_Form1
         Empfangen()
     End Sub
 
+    ' Die Sitzung steht: Bild statt Liste, Knöpfe frei, erste Einstellungen an den Sender, Tastaturhaken
     Private Sub Ergebnis(bildschirme As Rectangle())
-        Throw New NotImplementedException("Sitzung: issue #4")
+        SchirmBereiche = bildschirme
+        ' Das erste Rechteck umfasst alle Bildschirme, dann folgt eines je Bildschirm
+        SchirmLeiste.Visible = bildschirme.Length > 2
+        Neustart = False
+        Liste.Visible = False
+        Flaeche.Visible = True
+        LblMeldung.Visible = False
+        FortschrittZeigen(0, "")
+        BtnVollbild.Enabled = True
+        BtnNeustart.Enabled = True
+        Cursor = Cursors.Default
+        Anordnen(Nothing, EventArgs.Empty)
+        HakenGriff = SetWindowsHookEx(13, Haken, GetModuleHandle(Nothing), 0)
     End Sub
 
+    ' Die empfangenen Kacheln zeilenweise ins angezeigte Bild zeichnen; leere Kacheln sind unverändert
     Private Sub Teil(breite As Integer, hoehe As Integer, stueck As Integer, kacheln As List(Of (Breite As Integer, Hoehe As Integer, Fleisch As Byte())))
-        Throw New NotImplementedException("Sitzung: issue #4")
+        If Anzeige.Image Is Nothing OrElse Anzeige.Image.Size <> New Size(breite, hoehe) Then Anzeige.Image = New Bitmap(breite, hoehe)
+        Dim spalten = Math.Max(1, (breite + stueck - 1) \ stueck)
+        Using zeichner = Graphics.FromImage(Anzeige.Image)
+            For i = 0 To kacheln.Count - 1
+                If kacheln(i).Fleisch.Length = 0 Then Continue For
+                Using daten As New IO.MemoryStream(kacheln(i).Fleisch), bild = Image.FromStream(daten)
+                    zeichner.DrawImage(bild, (i Mod spalten) * stueck, (i \ spalten) * stueck, kacheln(i).Breite, kacheln(i).Hoehe)
+                End Using
+            Next
+        End Using
+        ' Das erste Bild nach dem Wechsel des Bildschirms blendet wieder ein
+        If Blende = 255 Then Ausblenden = False : BlendeTakt.Start()
+        Anzeige.Invalidate()
+        BilderAngezeigt += 1
+        MeldungSenden(Nothing, EventArgs.Empty)
     End Sub
 
+    ' Form und Ort des entfernten Mauszeigers, die Form je Token nur einmal geladen
     Private Sub Maus(sichtbar As Boolean, ort As Point, token As Long, bild As Byte())
-        Throw New NotImplementedException("Sitzung: issue #4")
+        If sichtbar AndAlso Not ZeigerFormen.ContainsKey(token) AndAlso bild.Length > 0 Then ZeigerFormen(token) = Image.FromStream(New IO.MemoryStream(bild))
+        ZeigerBild = If(sichtbar, ZeigerFormen.GetValueOrDefault(token), Nothing)
+        ZeigerOrt = ort
+        Anzeige.Invalidate()
     End Sub
 
     Private Sub Status(titel As String, werte As Double())
-        Throw New NotImplementedException("Sitzung: issue #4")
+        Text = titel
+        Messwerte.Add(werte)
+        Verlauf.Invalidate()
     End Sub
 
+    ' Sitzung beenden, letztes Bild als Vorschau der Kachel, Grund zeigen oder neu verbinden
     Private Sub Klappe(fehler As Exception, meldung As String, ungueltig As Boolean, gehen As Boolean)
-        Throw New NotImplementedException("Sitzung: issue #4")
+        If HakenGriff <> IntPtr.Zero Then UnhookWindowsHookEx(HakenGriff) : HakenGriff = IntPtr.Zero
+        Schreiber = Nothing
+        Verbindung?.Close() : Verbindung = Nothing
+        DateiVerbindung?.Close() : DateiVerbindung = Nothing
+        AufzeichnungBeenden(Nothing, EventArgs.Empty)
+        If Lasche.Visible Then VollbildUmschalten(Nothing, EventArgs.Empty)
+        If Anzeige.Image IsNot Nothing Then
+            Anzeige.Image.Save(IO.Path.Combine(VorschauOrdner, ZielId & ".jpg"), Imaging.ImageFormat.Jpeg)
+            Vorschau.Remove(ZielId)
+            Bekannt.Add(ZielId)
+            Anzeige.Image = Nothing
+        End If
+        ZeigerBild = Nothing
+        Flaeche.Visible = False
+        SchirmLeiste.Visible = False
+        Liste.Visible = True
+        BtnVollbild.Enabled = False
+        BtnNeustart.Enabled = False
+        BtnVerbinden.Enabled = True
+        Cursor = Cursors.Default
+        LblMeldung.Visible = False
+        FortschrittZeigen(0, "")
+        If ungueltig Then
+            Dim passwort = InputBox($"{ZielName} ist unbeaufsichtigt und verlangt ein Passwort:", "FenviLor")
+            If passwort <> "" Then Einstellungen.Passwoerter(ZielId) = passwort : Verbinden(False)
+        ElseIf Neustart Then
+            Verbinden(True)
+        ElseIf Getrennt Then
+        ElseIf gehen Then
+            MessageBox.Show($"{ZielName} ist nicht mehr erreichbar.", "FenviLor")
+        ElseIf fehler IsNot Nothing Then
+            MessageBox.Show(fehler.Message, "FenviLor")
+        ElseIf meldung <> "" Then
+            MessageBox.Show(ZielName & meldung, "FenviLor")
+        End If
     End Sub
 
+    ' Mausereignisse der Anzeige mit den Flags von Windows' mouse_event
     Private Sub Mausbewegung(sender As Object, e As MouseEventArgs)
-        Throw New NotImplementedException("Sitzung: issue #4")
+        MausSenden(0, e)
     End Sub
 
     Private Sub MausDruck(sender As Object, e As MouseEventArgs)
-        Throw New NotImplementedException("Sitzung: issue #4")
+        MausSenden(If(e.Button = MouseButtons.Right, &H8, If(e.Button = MouseButtons.Middle, &H20, &H2)), e)
     End Sub
 
     Private Sub MausAblassen(sender As Object, e As MouseEventArgs)
-        Throw New NotImplementedException("Sitzung: issue #4")
+        MausSenden(If(e.Button = MouseButtons.Right, &H10, If(e.Button = MouseButtons.Middle, &H40, &H4)), e)
     End Sub
 
     Private Sub Zustellen(sender As Object, e As DragEventArgs)
@@ -64,6 +134,8 @@ Partial Public Class Viewer_Form1
     End Sub
 
     Private Sub Nachspielen_Anhalten(sender As Object, e As MouseEventArgs)
+        ' In einer Sitzung ist ein Klick Eingabe für den Sender, keine Wiedergabe
+        If Schreiber IsNot Nothing Then Return
         Throw New NotImplementedException("Aufzeichnung: issue #6")
     End Sub
 

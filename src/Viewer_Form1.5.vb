@@ -452,6 +452,7 @@ Partial Public Class Viewer_Form1
 
             ' The target counts as known only after both channels have presented the session code.
             Bekannt.Add(ZielId)
+            Schreiber = New BinaryWriter(Wellenmuster)
             Invoke(Sub() Ergebnis(BildschirmGroesse))
 
             ' Everything after the handshake is deflate-compressed. Wrapping the BufferedStream
@@ -519,7 +520,7 @@ Partial Public Class Viewer_Form1
                 End If
             Loop
         Catch ex As Exception
-            Dim x = ex.Message
+            Fehler = ex
         End Try
         ' After disposal BeginInvoke would throw, so nothing is reported.
         If IsDisposed Then Exit Sub

@@ -160,6 +160,7 @@ Partial Public Class Viewer_Form1
             For Each LokalId In (From Lokal In Lokale Where Lokal.Value.Item2 < Now.AddSeconds(-5) Select Lokal.Key).ToList : Lokale.Remove(LokalId) : Next
             If WindowState <> FormWindowState.Minimized Then ListeFuellen(Nothing, EventArgs.Empty)
         Loop
+        lan.Close()
     End Sub
 
 #End Region

@@ -49,5 +49,7 @@ Public Class Fenster
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Form.Invoke(New MethodInvoker(Sub() Form.Close()))
+        ' Die Schleife der lokalen Liste endet binnen einer Sekunde und gibt ihren UDP-Port frei
+        Thread.Sleep(1500)
     End Sub
 End Class
