@@ -122,7 +122,7 @@ Module Sender
                                             End SyncLock
                                         Loop
                                     Catch ex As Exception
-                                        SyncLock Ereignisse : neustart = neustart OrElse False : haupt.Close() : Monitor.PulseAll(Ereignisse) : End SyncLock
+                                        SyncLock Ereignisse : haupt.Close() : Monitor.PulseAll(Ereignisse) : End SyncLock
                                     End Try
                                 End Sub) With {.IsBackground = True}
         lesen.Start()
@@ -146,25 +146,24 @@ Module Sender
                 End If
                 Dim bild = Bildschirm(einstellung.Schirm, einstellung.Breite, einstellung.Hoehe)
                 Dim kachel = Math.Max(16, einstellung.Kachel)
-                Dim teile As New List(Of Byte())
+                Dim teile As New List(Of (Feld As Rectangle, Daten As Byte()))
+                Dim kodierer = ImageCodecInfo.GetImageEncoders.First(Function(k) k.MimeType = "image/jpeg")
+                Dim parameter As New EncoderParameters(1) With {.Param = {New EncoderParameter(Imaging.Encoder.Quality, CLng(Math.Clamp(CInt(einstellung.Qualitaet), 10, 100)))}}
                 For y = 0 To bild.Height - 1 Step kachel
                     For x = 0 To bild.Width - 1 Step kachel
                         Dim feld As New Rectangle(x, y, Math.Min(kachel, bild.Width - x), Math.Min(kachel, bild.Height - y))
                         Using stueck = bild.Clone(feld, bild.PixelFormat), puffer As New MemoryStream
-                            Dim kodierer = ImageCodecInfo.GetImageEncoders.First(Function(k) k.MimeType = "image/jpeg")
-                            Dim parameter As New EncoderParameters(1) With {.Param = {New EncoderParameter(Imaging.Encoder.Quality, CLng(Math.Clamp(CInt(einstellung.Qualitaet), 10, 100)))}}
                             stueck.Save(puffer, kodierer, parameter)
-                            teile.Add(puffer.ToArray)
+                            teile.Add((feld, puffer.ToArray))
                         End Using
                     Next
                 Next
                 ausgabe.Int(bild.Width) : ausgabe.Int(bild.Height) : ausgabe.Int(teile.Count) : ausgabe.Int(CInt(Math.Min(letzteEingabe.ElapsedMilliseconds, 1000))) : ausgabe.Int(kachel)
                 For i = 0 To teile.Count - 1
-                    Dim gleich = vorher.ContainsKey(i) AndAlso vorher(i).SequenceEqual(teile(i))
-                    Dim x = (i Mod CInt(Math.Ceiling(bild.Width / kachel))) * kachel, y = (i \ CInt(Math.Ceiling(bild.Width / kachel))) * kachel
-                    ausgabe.Int(Math.Min(kachel, bild.Width - x)) : ausgabe.Int(Math.Min(kachel, bild.Height - y))
-                    ausgabe.Bytes(If(gleich, {}, teile(i)))
-                    vorher(i) = teile(i)
+                    Dim gleich = vorher.ContainsKey(i) AndAlso vorher(i).SequenceEqual(teile(i).Daten)
+                    ausgabe.Int(teile(i).Feld.Width) : ausgabe.Int(teile(i).Feld.Height)
+                    ausgabe.Bytes(If(gleich, {}, teile(i).Daten))
+                    vorher(i) = teile(i).Daten
                 Next
                 ausgabe.Senden()
                 bild.Dispose()
