@@ -121,12 +121,15 @@ Partial Public Class Viewer_Form1
         MausSenden(If(e.Button = MouseButtons.Right, &H10, If(e.Button = MouseButtons.Middle, &H40, &H4)), e)
     End Sub
 
+    ' Dateien auf dem Bild des Senders ablegen
     Private Sub Zustellen(sender As Object, e As DragEventArgs)
-        Throw New NotImplementedException("Dateikanal: issue #5")
+        e.Effect = If(Schreiber IsNot Nothing AndAlso e.Data.GetDataPresent(DataFormats.FileDrop), DragDropEffects.Copy, DragDropEffects.None)
     End Sub
 
+    ' Die Stelle wird wie die Mausposition auf 0..65535 normiert
     Private Sub Fallenlassen(sender As Object, e As DragEventArgs)
-        Throw New NotImplementedException("Dateikanal: issue #5")
+        Dim Stelle = Anzeige.PointToClient(New Point(e.X, e.Y))
+        Hochladen(e.Data.GetData(DataFormats.FileDrop), True, Math.Clamp(Stelle.X * &HFFFF \ Math.Max(1, Anzeige.Width - 1), 0, &HFFFF), Math.Clamp(Stelle.Y * &HFFFF \ Math.Max(1, Anzeige.Height - 1), 0, &HFFFF))
     End Sub
 
     Private Sub AufzeichnungAbspielen(sender As Object, e As EventArgs)

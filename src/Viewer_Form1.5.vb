@@ -118,11 +118,15 @@ Partial Public Class Viewer_Form1
                                     ' upload the same content again.
                                     ZwischenablageStand = GetClipboardSequenceNumber()
                                     VGeschluckt = True
-                                    If Clipboard.ContainsFileDropList Then
+                                    ' Mono meldet auch bei reinem Text eine Dateiliste, die dann Nothing ist
+                                    If Clipboard.GetFileDropList()?.Count > 0 Then
                                         Hochladen(Clipboard.GetFileDropList.Cast(Of String).ToArray, False, 0, 0)
                                     Else
                                         Dim Text = Clipboard.GetText()
-                                        DateiNachricht(Sub() Schreiber.Write(Text))
+                                        DateiNachricht(Sub()
+                                                           DateiKanal.Write(CByte(10)) ' Text
+                                                           DateiKanal.Write(Text)
+                                                       End Sub)
                                     End If
                                 End If
                             End If
@@ -261,7 +265,7 @@ Partial Public Class Viewer_Form1
 
     Private Sub Hochladen(pfade() As String, ablegen As Boolean, x As Integer, y As Integer)
         ' For example, three paths give "a.txt und 2 weitere".
-        Dim DateiListe = $"{Path.GetFileName(pfade(0))}{If(pfade.Length > 1, $" und {pfade.Length - 1} weitere", "")}"
+        Dim DateiListe = $"{Path.GetFileName(pfade.FirstOrDefault)}{If(pfade.Length > 1, $" und {pfade.Length - 1} weitere", "")}"
         Dim Groesse = Datei_Kanal.GesamtGroesse(pfade)
         Dim Zusage = New TaskCompletionSource(Of Boolean)
         ' Each upload queues one promise. DateiEmpfang resolves them in queue order on reply 8
@@ -307,6 +311,7 @@ Partial Public Class Viewer_Form1
             Dim Belegung As Integer = 0
             Dim Neusortiert As Long
             Dim Leer As Boolean
+            Dim DateiNamen As New List(Of String)
             Do
                 ' Each received batch goes to its own numbered subfolder. The number advances on
                 ' messages 2 and 5.
@@ -317,7 +322,18 @@ Partial Public Class Viewer_Form1
                         DateiStatus = $"Kunde > Support: {Neusortiert / (1024 * 1024):N1} MB empfangen"
                     Case 2 ' Verzeichnis
                         Neusortiert = 0
-                        Invoke(Sub() Leer = True)
+                        ' A batch answering the clipboard request goes to the local clipboard:
+                        ' without names its one file is text, else the named files form a drop list.
+                        Dim Ablage = DateiNamen.Select(Function(n) Path.Combine(Pfad, n)).ToArray
+                        Invoke(Sub()
+                                   If Not Leer Then
+                                       Erwartet.Dequeue()
+                                   ElseIf Ablage.Length = 0 Then
+                                       Clipboard.SetText(File.ReadAllText(Directory.GetFiles(Pfad).First))
+                                   Else
+                                       Dim Liste As New Specialized.StringCollection : Liste.AddRange(Ablage) : Clipboard.SetFileDropList(Liste)
+                                   End If
+                               End Sub)
                         Leer = False
                         Belegung += 1
                     Case 3 ' Fertig
@@ -344,7 +360,7 @@ Partial Public Class Viewer_Form1
                         Dim NamenAnzahl = Dateifluss.ReadInt32
                         ' A negative name count ends the file channel.
                         If NamenAnzahl < 0 Then Throw New IOException("Ungültige Anzahl von Dateinamen.")
-                        Dim DateiNamen As New List(Of String)
+                        DateiNamen = New List(Of String)
                         For i = 1 To NamenAnzahl
                             DateiNamen.Add(Dateifluss.ReadString)
                         Next

@@ -2,7 +2,7 @@
 ' announces itself by UDP, takes the viewer's call and serves a screen it draws itself, showing
 ' what it receives. It prints one line for every message it receives.
 ' Start: Sender.exe <address> [--id N] [--name NAME] [--passwort PW] [--annahme ja|nein|SEKUNDEN]
-'        [--schirme 1|2]
+'        [--schirme 1|2] [--zwischenablage TEXT] [--datei PFAD (unaufgefordert senden)] [--ende SEKUNDEN]
 Imports System.Drawing.Imaging
 Imports System.Net
 Imports System.Net.Security
@@ -16,7 +16,7 @@ Module Sender
     Private Id As Integer = 12345, Name As String = "KUNDE-PC", Passwort As String = "", Annahme As String = "ja", Schirme As Integer = 1
     Private Const Breite As Integer = 1024, Hoehe As Integer = 768
     Private ReadOnly Ereignisse As New List(Of String)
-    Private Zwischenablage As String = ""
+    Private Zwischenablage As String = "", ZwischenablageDateien As String() = {}, Datei As String = "", Ende As Integer
     Private ReadOnly Empfangen As New List(Of String)
     Private ReadOnly Ordner As String = Path.Combine(Path.GetTempPath, "FenviLor-Sender")
     Private Verbunden As Boolean
@@ -29,6 +29,9 @@ Module Sender
                 Case "--passwort" : Passwort = argumente(i + 1)
                 Case "--annahme" : Annahme = argumente(i + 1)
                 Case "--schirme" : Schirme = CInt(argumente(i + 1))
+                Case "--zwischenablage" : Zwischenablage = argumente(i + 1)
+                Case "--datei" : Datei = Path.GetFullPath(argumente(i + 1))
+                Case "--ende" : Ende = CInt(argumente(i + 1))
             End Select
         Next
         Directory.CreateDirectory(Ordner)
@@ -93,7 +96,7 @@ Module Sender
         Verbunden = True
         Dim ausgabe As New Ausgang(tls)
         Dim einstellung As (Qualitaet As Byte, Breite As Integer, Hoehe As Integer, Angezeigt As Integer, Kachel As Integer, Unterwegs As Integer, Zeiger As Boolean, Schirm As Integer)
-        Dim gesendet = 0, neustart = False, maus As Point, letzteEingabe = Stopwatch.StartNew
+        Dim gesendet = 0, neustart = False, maus As Point, letzteEingabe = Stopwatch.StartNew, dauer = Stopwatch.StartNew
         Dim lesen As New Thread(Sub()
                                     Try
                                         Do
@@ -137,6 +140,7 @@ Module Sender
                     Loop
                 End SyncLock
                 If neustart Then ausgabe.Int(-1) : ausgabe.Senden() : Exit Do
+                If Ende > 0 AndAlso dauer.Elapsed.TotalSeconds >= Ende Then Melden("Kunde beendet die Sitzung") : ausgabe.Int(0) : ausgabe.Senden() : Exit Do
                 If Not haupt.Connected Then Exit Do
                 If einstellung.Zeiger AndAlso maus <> letzterZeiger Then
                     letzterZeiger = maus
@@ -178,8 +182,10 @@ Module Sender
 
     Private Sub Melden(zeile As String)
         Console.WriteLine(zeile)
-        Ereignisse.Add(zeile)
-        If Ereignisse.Count > 8 Then Ereignisse.RemoveAt(0)
+        SyncLock Ereignisse
+            Ereignisse.Add(zeile)
+            If Ereignisse.Count > 8 Then Ereignisse.RemoveAt(0)
+        End SyncLock
     End Sub
 
     ' Der eigene Bildschirm: Name, Uhrzeit, letzte Eingaben, Zwischenablage und empfangene Dateien
@@ -214,15 +220,83 @@ Module Sender
         End Using
     End Function
 
-    ' Dateikanal: jede Nachricht wird gemeldet
+    ' Dateikanal: Hochladen des Viewers (4, dann Stücke 1), eingefügter Text (10), Anfrage der Zwischenablage (4 ohne Namen);
+    ' Antworten 8 (gespeichert) oder 9 (fehlgeschlagen), Sendungen an den Viewer als 7, Stücke 1, dann 2 (oder 5: nichts)
     Private Sub DateikanalLesen(kanal As SslStream)
-        Dim leser As New BinaryReader(kanal)
+        Dim leser As New BinaryReader(kanal), schreiber As New BinaryWriter(kanal)
+        Dim ziel = "", erwartet = 0L, erhalten = 0L, offen = False, fehler = False, ablegen = 0, namen As String() = {}
         Try
+            If Datei <> "" Then Melden($"Dateikanal: sende {Path.GetFileName(Datei)}") : Schicken(schreiber, {Datei}, False)
             Do
-                Melden($"Dateikanal: Nachricht {leser.ReadByte}")
+                Select Case leser.ReadByte
+                    Case 4
+                        Dim anzahl = leser.ReadInt32 : ablegen = leser.ReadInt32
+                        Dim x = leser.ReadInt32, y = leser.ReadInt32 : erwartet = leser.ReadInt64
+                        Dim schirm = leser.ReadInt32, laufzeit = leser.ReadUInt32
+                        namen = Enumerable.Range(0, anzahl).Select(Function(i) leser.ReadString).ToArray
+                        If anzahl = 0 Then
+                            Melden("Dateikanal: Anfrage der Zwischenablage")
+                            If ZwischenablageDateien.Length > 0 Then
+                                Schicken(schreiber, ZwischenablageDateien, True)
+                            ElseIf Zwischenablage <> "" Then
+                                Dim text = Path.Combine(Ordner, "Zwischenablage.txt")
+                                File.WriteAllText(text, Zwischenablage)
+                                Schicken(schreiber, {text}, True, False)
+                            Else
+                                schreiber.Write(CByte(5))
+                            End If
+                        Else
+                            Melden($"Dateikanal: {String.Join(", ", namen)}, {erwartet} Bytes{If(ablegen = 1, $", abgelegt bei {x},{y} auf Schirm {schirm}", ", eingefügt")}")
+                            ziel = Path.Combine(Ordner, Now.Ticks.ToString) : erhalten = 0 : offen = True : fehler = False
+                        End If
+                    Case 1
+                        Dim name = leser.ReadString, stelle = leser.ReadInt64, anzahl = leser.ReadInt32, daten = leser.ReadBytes(anzahl)
+                        Console.WriteLine($"Dateikanal: Stück {name} ab {stelle}, {anzahl} Bytes")
+                        Try
+                            Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(ziel, name)))
+                            Using datei As New FileStream(Path.Combine(ziel, name), FileMode.OpenOrCreate)
+                                datei.Position = stelle
+                                datei.Write(daten, 0, anzahl)
+                            End Using
+                        Catch ex As Exception
+                            Melden($"Dateikanal: {ex.Message}") : fehler = True
+                        End Try
+                        erhalten += anzahl
+                        If offen AndAlso erhalten >= erwartet Then
+                            offen = False
+                            SyncLock Ereignisse : Empfangen.AddRange(namen) : End SyncLock
+                            If ablegen = 0 Then ZwischenablageDateien = namen.Select(Function(n) Path.Combine(ziel, n)).ToArray : Zwischenablage = ""
+                            Melden($"Dateikanal: {If(fehler, "fehlgeschlagen", "gespeichert in " & ziel)}")
+                            schreiber.Write(CByte(If(fehler, 9, 8)))
+                        End If
+                    Case 10
+                        Zwischenablage = leser.ReadString : ZwischenablageDateien = {}
+                        Melden($"Dateikanal: Text eingefügt: {Zwischenablage}")
+                        schreiber.Write(CByte(8))
+                    Case Else
+                        Melden("Dateikanal: unbekannte Nachricht")
+                End Select
+                schreiber.Flush()
             Loop
         Catch
         End Try
+    End Sub
+
+    ' Dateien an den Viewer: 7 (Liste, Größe, für die Zwischenablage, Stelle, Namen), je Datei ein Stück 1, dann 2
+    Private Sub Schicken(schreiber As BinaryWriter, pfade As String(), ablage As Boolean, Optional mitNamen As Boolean = True)
+        Dim dateien = pfade.SelectMany(Function(p) If(Directory.Exists(p), Directory.GetFiles(p, "*", SearchOption.AllDirectories), {p})).ToArray
+        schreiber.Write(CByte(7)) : schreiber.Write(pfade(0)) : schreiber.Write(dateien.Sum(Function(d) New FileInfo(d).Length))
+        schreiber.Write(ablage) : schreiber.Write(0) : schreiber.Write(0)
+        schreiber.Write(If(mitNamen, pfade.Length, 0))
+        If mitNamen Then Array.ForEach(pfade, Sub(p) schreiber.Write(Path.GetFileName(p)))
+        For Each pfad In pfade
+            For Each datei In If(Directory.Exists(pfad), Directory.GetFiles(pfad, "*", SearchOption.AllDirectories), {pfad})
+                Dim daten = File.ReadAllBytes(datei)
+                schreiber.Write(CByte(1)) : schreiber.Write(datei.Substring(Path.GetDirectoryName(pfad).Length + 1).Replace("\"c, "/"c))
+                schreiber.Write(0L) : schreiber.Write(daten.Length) : schreiber.Write(daten)
+            Next
+        Next
+        schreiber.Write(CByte(2))
     End Sub
 
     ' Alles auf dem Hauptkanal ist ein Deflate-Strom aus ungepackten Blöcken, jede Nachricht sofort gesendet
