@@ -43,6 +43,47 @@ Public Class Fenster
         Return pfad
     End Function
 
+    Public Shared Function Warten(bedingung As Func(Of Boolean)) As Boolean
+        For i = 1 To 200
+            If bedingung() Then Return True
+            Thread.Sleep(100)
+        Next
+        Return False
+    End Function
+
+    ' Mit der Kachel des Kunden über Verbinden eine Sitzung aufbauen, bis sein erstes Bild steht
+    Public Sub Verbinden()
+        Assert.True(Warten(Function() Auf(Function() Form.Liste.Items.Cast(Of String()).Any(Function(k) k(4) = "54 321"))), "Keine Kachel des Senders.")
+        Form.Invoke(New MethodInvoker(Sub()
+                                          Form.Liste.SelectedIndex = 0
+                                          Form.BtnVerbinden.PerformClick()
+                                      End Sub))
+    End Sub
+
+    Public Function Bild() As Boolean
+        Return Warten(Function() Auf(Function() Form.Flaeche.Visible AndAlso Form.Anzeige.Image IsNot Nothing))
+    End Function
+
+    ' Ein modales Fenster des Programms (Meldung oder Eingabe) beantworten; gibt den Text der Meldung zurück
+    Public Function Antworten(knopf As String, Optional eingabe As String = "") As String
+        Dim text As String = Nothing
+        Assert.True(Warten(Function() Auf(Function()
+                                              Dim dialog = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f IsNot Form AndAlso f.Visible)
+                                              If dialog Is Nothing Then Return False
+                                              ' Monos Meldungsfenster zeichnet seinen Text selbst
+                                              text = CStr(dialog.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(dialog))
+                                              For Each zeile In dialog.Controls.OfType(Of TextBox) : zeile.Text = eingabe : Next
+                                              dialog.Controls.OfType(Of Button).First(Function(b) b.Text = knopf).PerformClick()
+                                              Return True
+                                          End Function)), "Kein Dialog erschienen.")
+        Return text
+    End Function
+
+    ' Private Mitglieder des Formulars, wo der Test hinter Windows' Tastaturhaken beginnt
+    Public Function Feld(name As String) As Object
+        Return Auf(Function() GetType(PribeNix.Viewer_Form1).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Form))
+    End Function
+
     Public Function Auf(Of T)(tun As Func(Of T)) As T
         Return CType(Form.Invoke(tun), T)
     End Function

@@ -35,14 +35,18 @@ Module Sender
             End Select
         Next
         Directory.CreateDirectory(Ordner)
-        Dim udp As New UdpClient(0)
+        Dim udp As New UdpClient(0) With {.EnableBroadcast = True}
         Dim ziel As New IPEndPoint(IPAddress.Parse(argumente(0)), 44999)
         Dim antwort = udp.ReceiveAsync()
         Do
             Dim ansage = JsonSerializer.SerializeToUtf8Bytes(New With {.id = Id, .alias = "", .name = Name, .benutzer = Environment.UserName,
                 .systeminfo = "Sender-Stand-in", .unbeaufsichtigt = If(Passwort = "", 0, 1), .verbunden = If(Verbunden, 1, 0), .online = 1})
             udp.Send(ansage, ansage.Length, ziel)
-            If Not antwort.Wait(1000) Then Continue Do
+            Try
+                If Not antwort.Wait(1000) Then Continue Do
+            Catch ' ohne Viewer meldet der Port "nicht erreichbar"
+                Thread.Sleep(1000) : antwort = udp.ReceiveAsync() : Continue Do
+            End Try
             Dim ergebnis = antwort.Result
             antwort = udp.ReceiveAsync()
             Try

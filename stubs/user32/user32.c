@@ -12,8 +12,11 @@ static Display *verbinden(void) {
     if (!anzeige) {
         XInitThreads();
         anzeige = XOpenDisplay(NULL);
-        if (anzeige) XFixesSelectSelectionInput(anzeige, DefaultRootWindow(anzeige), XInternAtom(anzeige, "CLIPBOARD", False),
+        if (!anzeige) return NULL;
+        XFixesSelectSelectionInput(anzeige, DefaultRootWindow(anzeige), XInternAtom(anzeige, "CLIPBOARD", False),
             XFixesSetSelectionOwnerNotifyMask | XFixesSelectionWindowDestroyNotifyMask | XFixesSelectionClientCloseNotifyMask);
+        /* A clipboard filled before the first call counts as one change. */
+        zwischenablage = XGetSelectionOwner(anzeige, XInternAtom(anzeige, "CLIPBOARD", False)) != None;
     }
     return anzeige;
 }
