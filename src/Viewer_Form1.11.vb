@@ -52,7 +52,43 @@ Partial Public Class Viewer_Form1
         If Blende = 255 Then Ausblenden = False : BlendeTakt.Start()
         Anzeige.Invalidate()
         BilderAngezeigt += 1
+        AufzeichnungSchreiben()
         MeldungSenden(Nothing, EventArgs.Empty)
+    End Sub
+
+    Private AufzeichnungBild As Byte()
+    Private Nachspielen As Vortice.MediaFoundation.IMFSourceReader
+
+    ' Jede Sitzung wird aufgezeichnet, wenn ein Ordner eingestellt ist: das gezeigte Bild in festem Takt, in der Größe des ersten
+    Private Sub AufzeichnungSchreiben()
+        If Einstellungen.AufzeichnungOrdner = "" Then Return
+        If Aufzeichnung Is Nothing Then
+            IO.Directory.CreateDirectory(Einstellungen.AufzeichnungOrdner)
+            ' H.264 in 4:2:0 braucht gerade Maße
+            AufzeichnungRate = 10 : AufzeichnungBreite = Anzeige.Image.Width And Not 1 : AufzeichnungHoehe = Anzeige.Image.Height And Not 1
+            Vortice.MediaFoundation.MediaFactory.MFStartup()
+            Aufzeichnung = Vortice.MediaFoundation.MediaFactory.MFCreateSinkWriterFromURL(IO.Path.Combine(Einstellungen.AufzeichnungOrdner, $"{ZielId} {Now:yyyy-MM-dd HH.mm.ss}.mp4"), Nothing, Nothing)
+            Aufzeichnung.AddStream(AufzeichnungBreite, AufzeichnungHoehe, AufzeichnungRate)
+            Aufzeichnung.BeginWriting()
+            AufzeichnungUhr.Restart()
+            AufzeichnungNaechstes = 0
+        End If
+        AufzeichnungGeaendert = True
+        ' Fehlende Takte wiederholen das letzte Bild, so stimmt die Länge
+        While AufzeichnungUhr.ElapsedMilliseconds >= AufzeichnungNaechstes
+            If AufzeichnungGeaendert Then
+                Using bild As New Bitmap(AufzeichnungBreite, AufzeichnungHoehe, Imaging.PixelFormat.Format32bppRgb), zeichner = Graphics.FromImage(bild)
+                    zeichner.DrawImage(Anzeige.Image, 0, 0, AufzeichnungBreite, AufzeichnungHoehe)
+                    Dim daten = bild.LockBits(New Rectangle(Point.Empty, bild.Size), Imaging.ImageLockMode.ReadOnly, bild.PixelFormat)
+                    ReDim AufzeichnungBild(AufzeichnungBreite * AufzeichnungHoehe * 4 - 1)
+                    Runtime.InteropServices.Marshal.Copy(daten.Scan0, AufzeichnungBild, 0, AufzeichnungBild.Length)
+                    bild.UnlockBits(daten)
+                End Using
+                AufzeichnungGeaendert = False
+            End If
+            Aufzeichnung.WriteSample(0, AufzeichnungBild)
+            AufzeichnungNaechstes += 1000 \ AufzeichnungRate
+        End While
     End Sub
 
     ' Form und Ort des entfernten Mauszeigers, die Form je Token nur einmal geladen
@@ -132,14 +168,39 @@ Partial Public Class Viewer_Form1
         Hochladen(e.Data.GetData(DataFormats.FileDrop), True, Math.Clamp(Stelle.X * &HFFFF \ Math.Max(1, Anzeige.Width - 1), 0, &HFFFF), Math.Clamp(Stelle.Y * &HFFFF \ Math.Max(1, Anzeige.Height - 1), 0, &HFFFF))
     End Sub
 
-    Private Sub AufzeichnungAbspielen(sender As Object, e As EventArgs)
-        Throw New NotImplementedException("Aufzeichnung: issue #6")
+    ' Eine Aufzeichnung im Bildbereich des Fensters abspielen; ein Klick darauf hält sie an
+    Private Async Sub AufzeichnungAbspielen(sender As Object, e As EventArgs)
+        If Schreiber IsNot Nothing OrElse Nachspielen IsNot Nothing Then Return
+        Vortice.MediaFoundation.MediaFactory.MFStartup()
+        Dim leser = Vortice.MediaFoundation.MediaFactory.MFCreateSourceReaderFromURL(IO.Path.Combine(Einstellungen.AufzeichnungOrdner, CType(sender, ToolStripItem).Text & ".mp4"), Nothing)
+        Nachspielen = leser
+        Dim bereich As New Rectangle(0, 0, leser.Breite, leser.Hoehe)
+        SchirmBereiche = {bereich, bereich, bereich}
+        Liste.Visible = False
+        Flaeche.Visible = True
+        Anordnen(Nothing, EventArgs.Empty)
+        Do
+            Dim probe = Await Task.Run(Function() leser.ReadSample())
+            If probe Is Nothing OrElse Nachspielen IsNot leser Then Exit Do
+            Dim bild As New Bitmap(leser.Breite, leser.Hoehe, Imaging.PixelFormat.Format32bppRgb)
+            Dim daten = bild.LockBits(bereich, Imaging.ImageLockMode.WriteOnly, bild.PixelFormat)
+            Runtime.InteropServices.Marshal.Copy(probe, 0, daten.Scan0, probe.Length)
+            bild.UnlockBits(daten)
+            Anzeige.Image?.Dispose()
+            Anzeige.Image = bild
+            Await Task.Delay(CInt(1000 / leser.Rate))
+        Loop
     End Sub
 
     Private Sub Nachspielen_Anhalten(sender As Object, e As MouseEventArgs)
         ' In einer Sitzung ist ein Klick Eingabe für den Sender, keine Wiedergabe
-        If Schreiber IsNot Nothing Then Return
-        Throw New NotImplementedException("Aufzeichnung: issue #6")
+        If Schreiber IsNot Nothing OrElse Nachspielen Is Nothing Then Return
+        Nachspielen.Dispose()
+        Nachspielen = Nothing
+        Vortice.MediaFoundation.MediaFactory.MFShutdown()
+        Anzeige.Image = Nothing
+        Flaeche.Visible = False
+        Liste.Visible = True
     End Sub
 
     Private Function VermittlungZuMir(ticket As String, relays As String) As (TcpClient, TcpClient)
