@@ -203,8 +203,25 @@ Partial Public Class Viewer_Form1
         Liste.Visible = True
     End Sub
 
+    ' Über ein Relay: Haupt-, dann Dateikanal zum ersten erreichbaren der Liste ("Host:Port", durch Kommas getrennt),
+    ' jeder Kanal meldet sich mit dem Ticket und seiner Nummer an
     Private Function VermittlungZuMir(ticket As String, relays As String) As (TcpClient, TcpClient)
-        Throw New NotImplementedException("Vermittlung: issue #7")
+        Dim Fehler As Exception = Nothing
+        For Each Relay In relays.Split({","c, " "c}, StringSplitOptions.RemoveEmptyEntries)
+            Try
+                Dim Trenner = Relay.LastIndexOf(":"c)
+                Dim Kanaele = {0, 1}.Select(Function(nummer)
+                                                Dim Kanal As New TcpClient(Relay.Substring(0, Trenner), CInt(Relay.Substring(Trenner + 1)))
+                                                Dim Anmeldung = System.Text.Encoding.ASCII.GetBytes($"{ticket}|{nummer}{vbLf}")
+                                                Kanal.GetStream.Write(Anmeldung, 0, Anmeldung.Length)
+                                                Return Kanal
+                                            End Function).ToArray
+                Return (Kanaele(0), Kanaele(1))
+            Catch ex As Exception
+                Fehler = ex
+            End Try
+        Next
+        Throw New IO.IOException($"Kein Relay erreichbar ({relays}): {Fehler?.Message}")
     End Function
 
     ' Gefundener Router: der, auf den der Portweiterleitungstest unter seiner Adresse wartet, sonst der eigene
