@@ -136,6 +136,7 @@ Module Sender
         Dim dateien As New Thread(Sub() DateikanalLesen(dateiKanal)) With {.IsBackground = True}
         dateien.Start()
         Dim vorher As New Dictionary(Of Integer, Byte()), letzterZeiger As Point = New Point(-1, -1)
+        Dim vorherBild As (Size, Integer, Integer)
         Try
             Do While haupt.Connected
                 SyncLock Ereignisse
@@ -153,6 +154,8 @@ Module Sender
                     ausgabe.Senden()
                 End If
                 Dim bild = Bildschirm(einstellung.Schirm, einstellung.Breite, einstellung.Hoehe)
+                ' Nach einem Wechsel von Größe oder Bildschirm zeichnet der Viewer neu: alle Kacheln senden
+                If Not (bild.Size, einstellung.Schirm, einstellung.Kachel).Equals(vorherBild) Then vorher.Clear() : vorherBild = (bild.Size, einstellung.Schirm, einstellung.Kachel)
                 Dim kachel = Math.Max(16, einstellung.Kachel)
                 Dim teile As New List(Of (Feld As Rectangle, Daten As Byte()))
                 Dim kodierer = ImageCodecInfo.GetImageEncoders.First(Function(k) k.MimeType = "image/jpeg")
