@@ -76,4 +76,35 @@ Public Class SitzungTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Abbrechen_beendet_das_Warten_auf_die_Zustimmung_ohne_Meldung()
+        Frisch()
+        Using kunde As New Kunde("--annahme 30"), fenster As New Fenster
+            Dim form = fenster.Form
+            fenster.Verbinden()
+            Assert.True(Fenster.Warten(Function() fenster.Auf(Function() form.LblMeldung.Visible AndAlso form.BtnTrennen.Enabled)))
+            form.Invoke(New MethodInvoker(Sub() form.BtnTrennen.PerformClick()))
+            Assert.True(Fenster.Warten(Function() fenster.Auf(Function() form.Liste.Visible AndAlso Not form.LblMeldung.Visible AndAlso form.BtnVerbinden.Enabled)))
+            Threading.Thread.Sleep(500)
+            Assert.Equal(1, fenster.Auf(Function() Application.OpenForms.Count))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Zwei_Bildschirme_lassen_sich_einzeln_und_im_Vollbild_zeigen()
+        Frisch()
+        Using kunde As New Kunde("--schirme 2"), fenster As New Fenster
+            Dim form = fenster.Form
+            fenster.Verbinden()
+            Assert.True(fenster.Bild())
+            Assert.True(fenster.Auf(Function() form.SchirmLeiste.Visible))
+            form.Invoke(New MethodInvoker(Sub() form.OptSchirm2.PerformClick()))
+            Assert.True(kunde.Hat("Schirm 2"))
+            form.Invoke(New MethodInvoker(Sub() form.BtnVollbild.PerformClick()))
+            Assert.True(fenster.Auf(Function() form.Lasche.Visible AndAlso Not form.Leiste.Visible AndAlso form.SchirmLeiste.Parent Is form.Lasche))
+            form.Invoke(New MethodInvoker(Sub() form.BtnVollbildEnde.PerformClick()))
+            Assert.True(fenster.Auf(Function() form.Leiste.Visible AndAlso Not form.Lasche.Visible AndAlso form.SchirmLeiste.Parent Is form.Leiste))
+        End Using
+    End Sub
+
 End Class
