@@ -24,6 +24,11 @@ Public Class SitzungTests
             Assert.False(fenster.Auf(Function() form.Liste.Visible))
             Assert.True(Fenster.Warten(Function() fenster.Feld("ZeigerBild") IsNot Nothing))
             Assert.True(Fenster.Warten(Function() fenster.Auf(Function() form.Text.StartsWith("FenviLor Viewer - KUNDE-PC | ") AndAlso form.Text.Contains(" Bilder/s | "))))
+            Assert.True(Fenster.Warten(Function() CType(fenster.Feld("Messwerte"), Collections.ICollection).Count >= 2))
+            form.Invoke(New MethodInvoker(Sub() form.Size = New Size(700, 500)))
+            Assert.True(fenster.Auf(Function() form.Anzeige.Width < 700))
+            form.Invoke(New MethodInvoker(Sub() form.OptOriginal.PerformClick()))
+            Assert.Equal(New Size(1024, 768), fenster.Auf(Function() form.Anzeige.Size))
 
             form.Invoke(New MethodInvoker(Sub()
                                               Ausloesen(form.Anzeige, "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0))
