@@ -38,7 +38,7 @@ Partial Public Class Viewer_Form1
 
     ' Die empfangenen Kacheln zeilenweise ins angezeigte Bild zeichnen; leere Kacheln sind unverändert
     Private Sub Teil(breite As Integer, hoehe As Integer, stueck As Integer, kacheln As List(Of (Breite As Integer, Hoehe As Integer, Fleisch As Byte())))
-        If Anzeige.Image Is Nothing OrElse Anzeige.Image.Size <> New Size(breite, hoehe) Then Anzeige.Image = New Bitmap(breite, hoehe)
+        If Anzeige.Image Is Nothing OrElse Anzeige.Image.Size <> New Size(breite, hoehe) Then Anzeige.Image?.Dispose() : Anzeige.Image = New Bitmap(breite, hoehe)
         Dim spalten = Math.Max(1, (breite + stueck - 1) \ stueck)
         Using zeichner = Graphics.FromImage(Anzeige.Image)
             For i = 0 To kacheln.Count - 1

@@ -322,8 +322,9 @@ Partial Public Class Viewer_Form1
                         DateiStatus = $"Kunde > Support: {Neusortiert / (1024 * 1024):N1} MB empfangen"
                     Case 2 ' Verzeichnis
                         Neusortiert = 0
-                        ' A batch answering the clipboard request goes to the local clipboard:
-                        ' without names its one file is text, else the named files form a drop list.
+                        ' Leer marks a batch answering the clipboard request (the local clipboard was
+                        ' emptied for it): it goes to the local clipboard, without names its one file as
+                        ' text, else the named files as a drop list. Other batches stay in the folder.
                         Dim Ablage = DateiNamen.Select(Function(n) Path.Combine(Pfad, n)).ToArray
                         Invoke(Sub()
                                    If Not Leer Then
@@ -331,7 +332,7 @@ Partial Public Class Viewer_Form1
                                    ElseIf Ablage.Length = 0 Then
                                        Clipboard.SetText(File.ReadAllText(Directory.GetFiles(Pfad).First))
                                    Else
-                                       Dim Liste As New Specialized.StringCollection : Liste.AddRange(Ablage) : Clipboard.SetFileDropList(Liste)
+                                       Dim Ablageliste As New Specialized.StringCollection : Ablageliste.AddRange(Ablage) : Clipboard.SetFileDropList(Ablageliste)
                                    End If
                                End Sub)
                         Leer = False
