@@ -32,7 +32,7 @@ Public Class AufzeichnungTests
                                               form.MnuAufzeichnungen.DropDownItems(0).PerformClick()
                                           End Sub))
             Assert.True(Fenster.Warten(Function() fenster.Auf(Function() form.Flaeche.Visible AndAlso form.Anzeige.Image IsNot Nothing)))
-            form.Invoke(New MethodInvoker(Sub() GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form.Anzeige, {New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)})))
+            form.Invoke(New MethodInvoker(Sub() SitzungTests.Ausloesen(form.Anzeige, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))))
             Assert.True(fenster.Auf(Function() form.Liste.Visible AndAlso Not form.Flaeche.Visible))
         End Using
     End Sub

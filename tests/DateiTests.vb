@@ -13,8 +13,7 @@ Public Class DateiTests
             Dim anzeige = fenster.Form.Anzeige
             fenster.Form.Invoke(New MethodInvoker(Sub()
                                                       Dim ecke = anzeige.PointToScreen(Point.Empty)
-                                                      GetType(Control).GetMethod("OnDragDrop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(anzeige,
-                                                          {New DragEventArgs(New DataObject(DataFormats.FileDrop, {datei}), 0, ecke.X, ecke.Y, DragDropEffects.Copy, DragDropEffects.Copy)})
+                                                      SitzungTests.Ausloesen(anzeige, "OnDragDrop", New DragEventArgs(New DataObject(DataFormats.FileDrop, {datei}), 0, ecke.X, ecke.Y, DragDropEffects.Copy, DragDropEffects.Copy))
                                                   End Sub))
             Assert.True(kunde.Hat("Dateikanal: Bericht.txt, 6 Bytes, abgelegt bei 0,0 auf Schirm 1"))
             Assert.True(kunde.Hat("Dateikanal: gespeichert in"))

@@ -9,7 +9,7 @@ Public Class SitzungTests
         File.Delete(Vorschau)
     End Sub
 
-    Private Shared Sub Ausloesen(steuer As Control, ereignis As String, argumente As EventArgs)
+    Friend Shared Sub Ausloesen(steuer As Control, ereignis As String, argumente As EventArgs)
         GetType(Control).GetMethod(ereignis, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(steuer, {argumente})
     End Sub
 
