@@ -18,11 +18,12 @@ Public Module Datei_Kanal
         Dim Basis = Path.GetDirectoryName(Path.GetFullPath(pfad).TrimEnd(Path.DirectorySeparatorChar))
         Dim Block(65535) As Byte
         For Each Datei In If(Directory.Exists(pfad), Directory.GetFiles(pfad, "*", SearchOption.AllDirectories), {pfad})
+            Dim Name = Path.GetFullPath(Datei).Substring(Basis.Length).TrimStart(Path.DirectorySeparatorChar).Replace(Path.DirectorySeparatorChar, "/"c)
             Using Quelle = File.OpenRead(Datei)
                 Do
                     Dim Stelle = Quelle.Position, Anzahl = Quelle.Read(Block, 0, Block.Length)
                     schreiber.Write(CByte(1))
-                    schreiber.Write(Path.GetFullPath(Datei).Substring(Basis.Length).TrimStart(Path.DirectorySeparatorChar).Replace(Path.DirectorySeparatorChar, "/"c))
+                    schreiber.Write(Name)
                     schreiber.Write(Stelle)
                     schreiber.Write(Anzahl)
                     schreiber.Write(Block, 0, Anzahl)
