@@ -48,8 +48,8 @@ Partial Public Class Viewer_Form1
                 End Using
             Next
         End Using
-        ' Das erste Bild nach dem Wechsel des Bildschirms blendet wieder ein
-        If Blende = 255 Then Ausblenden = False : BlendeTakt.Start()
+        ' Das erste Bild nach dem Wechsel des Bildschirms blendet wieder ein, erst wenn der Schleier ganz steht
+        If Blende = 255 AndAlso Not BlendeTakt.Enabled Then Ausblenden = False : BlendeTakt.Start()
         Anzeige.Invalidate()
         BilderAngezeigt += 1
         AufzeichnungSchreiben()
@@ -110,7 +110,8 @@ Partial Public Class Viewer_Form1
         If HakenGriff <> IntPtr.Zero Then UnhookWindowsHookEx(HakenGriff) : HakenGriff = IntPtr.Zero
         Schreiber = Nothing
         Verbindung?.Close() : Verbindung = Nothing
-        DateiVerbindung?.Close() : DateiVerbindung = Nothing
+        ' Der Dateikanal schließt die Verbindung am Ende selbst noch einmal, daher bleibt das Feld gesetzt
+        DateiVerbindung?.Close()
         AufzeichnungBeenden(Nothing, EventArgs.Empty)
         If Lasche.Visible Then VollbildUmschalten(Nothing, EventArgs.Empty)
         If Anzeige.Image IsNot Nothing Then
@@ -188,6 +189,7 @@ Partial Public Class Viewer_Form1
             bild.UnlockBits(daten)
             Anzeige.Image?.Dispose()
             Anzeige.Image = bild
+            If Blende = 255 AndAlso Not BlendeTakt.Enabled Then Ausblenden = False : BlendeTakt.Start()
             Await Task.Delay(CInt(1000 / leser.Rate))
         Loop
     End Sub

@@ -37,7 +37,7 @@ Public Class DateiTests
     End Sub
 
     <Fact>
-    Public Sub Eine_unaufgefordert_gesendete_Datei_landet_im_Empfangsordner_und_der_Titel_meldet_sie()
+    Public Sub Eine_unaufgefordert_gesendete_Datei_landet_im_Empfangsordner_der_Titel_meldet_sie_und_Trennen_mitten_im_Hochladen_beendet_die_Sitzung()
         SitzungTests.Frisch()
         Dim datei = Path.Combine(Fenster.Ordner, $"Geschenk {Now.Ticks}.txt")
         File.WriteAllText(datei, "vom Kunden")
@@ -46,6 +46,15 @@ Public Class DateiTests
             Assert.True(Fenster.Warten(Function() fenster.Auf(Function() fenster.Form.Text.Contains(" | Kunde > Support: ") AndAlso fenster.Form.Text.EndsWith(" MB empfangen"))))
             Dim empfang = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "FenviLor Empfang")
             Assert.Equal("vom Kunden", File.ReadAllText(Directory.GetFiles(empfang, Path.GetFileName(datei), SearchOption.AllDirectories).Single))
+            ' Der Kunde hängt mitten in einer Übertragung: Trennen beendet die Sitzung, die offene Zusage scheitert
+            kunde.Anhalten()
+            Dim anzeige = fenster.Form.Anzeige
+            fenster.Form.Invoke(New MethodInvoker(Sub()
+                                                      SitzungTests.Ausloesen(anzeige, "OnDragDrop", New DragEventArgs(New DataObject(DataFormats.FileDrop, {datei}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
+                                                      fenster.Form.BtnTrennen.PerformClick()
+                                                  End Sub))
+            Assert.True(Fenster.Warten(Function() fenster.Auf(Function() fenster.Form.Liste.Visible AndAlso fenster.Form.BtnVerbinden.Enabled)))
+            Assert.True(Fenster.Warten(Function() CType(fenster.Feld("Zusagen"), Collections.ICollection).Count = 0))
         End Using
     End Sub
 

@@ -20,6 +20,11 @@ Public Class Kunde
         Return Fenster.Warten(Function() Zeilen.Any(Function(z) z.Contains(text)))
     End Function
 
+    ' Der Kunden-PC hängt: der Prozess antwortet nicht mehr, seine Verbindungen bleiben offen
+    Public Sub Anhalten()
+        Process.Start("kill", $"-STOP {Prozess.Id}").WaitForExit()
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Prozess.Kill()
     End Sub
