@@ -269,8 +269,8 @@ Partial Public Class Viewer_Form1
         End If
 
         ' UseShellExecute is needed under .NET for a file or URL to open with its associated
-        ' program.
-        Diagnostics.Process.Start(New ProcessStartInfo(ziel) With {.UseShellExecute = True})
+        ' program. Mono on Linux starts no opener that way: there xdg-open gets the file or URL.
+        Diagnostics.Process.Start(If(Type.GetType("Mono.Runtime") Is Nothing, New ProcessStartInfo(ziel) With {.UseShellExecute = True}, New ProcessStartInfo("xdg-open", $"""{ziel}""")))
     End Sub
 
     ' Schaltfläche zum Wählen eines anderen Anzeigeschirms angeklickt: Bild gleitend ausblenden
