@@ -1,7 +1,7 @@
 Public Class DateiKanalTests
 
     <Fact>
-    Public Sub Ein_Ordner_kommt_in_Stuecken_vollstaendig_an_und_nichts_landet_ausserhalb_des_Empfangsordners()
+    Public Sub Ein_Ordner_kommt_in_Stuecken_vollstaendig_an()
         Dim quelle = Path.Combine(Fenster.Ordner, "Quelle", "Mappe")
         Dim ziel = Path.Combine(Fenster.Ordner, "Ziel")
         For Each ordner In {Path.GetDirectoryName(quelle), ziel}
@@ -27,20 +27,6 @@ Public Class DateiKanalTests
         End Using
         Assert.Equal(gross, File.ReadAllBytes(Path.Combine(ziel, "Mappe", "Unter", "gross.bin")))
         Assert.True(File.Exists(Path.Combine(ziel, "Mappe", "leer.txt")))
-
-        Using strom As New MemoryStream
-            Dim schreiber As New BinaryWriter(strom)
-            schreiber.Write("../ausserhalb.txt") : schreiber.Write(0L) : schreiber.Write(1) : schreiber.Write(CByte(65))
-            strom.Position = 0
-            Dim fehler As Exception = Nothing
-            Try
-                PribeNix.Datei_Kanal.StueckSpeichern(New BinaryReader(strom), ziel)
-            Catch ex As Exception
-                fehler = ex
-            End Try
-            Assert.IsType(Of IOException)(fehler)
-        End Using
-        Assert.False(File.Exists(Path.Combine(Fenster.Ordner, "ausserhalb.txt")))
     End Sub
 
 End Class

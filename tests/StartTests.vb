@@ -24,4 +24,24 @@ Public Class StartTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Ein_im_Einstellungsraster_geaenderter_Wert_steht_sofort_in_der_Datei()
+        File.WriteAllText(Datei, "{}")
+        Using fenster As New Fenster
+            Dim form = fenster.Form
+            form.Invoke(New MethodInvoker(Sub()
+                                              form.ChkEinstellungen.Checked = True
+                                              Dim wurzel = form.Raster.SelectedGridItem
+                                              While wurzel.Parent IsNot Nothing : wurzel = wurzel.Parent : End While
+                                              Dim zeitlimit = wurzel.GridItems.Cast(Of GridItem).SelectMany(Function(gruppe) gruppe.GridItems.Cast(Of GridItem)).First(Function(eintrag) eintrag.Label = "Zeitlimit")
+                                              ' Wie eine Eingabe im Raster: Monos GridEntry.SetValue meldet PropertyValueChanged
+                                              zeitlimit.GetType.GetMethod("SetValue").Invoke(zeitlimit, {45, Nothing})
+                                          End Sub))
+            Assert.True(fenster.Auf(Function() form.Raster.Visible))
+            Using gespeichert = JsonDocument.Parse(File.ReadAllText(Datei))
+                Assert.Equal(45, gespeichert.RootElement.GetProperty("Zeitlimit").GetInt32)
+            End Using
+        End Using
+    End Sub
+
 End Class
