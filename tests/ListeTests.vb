@@ -15,15 +15,20 @@ Public Class ListeTests
         Return fenster.Auf(Function() fenster.Form.Liste.Items.Cast(Of String()).Select(Function(k) k(0) & k(4)).ToArray)
     End Function
 
+    ' Die Clients melden sich, bis alle ihre Kacheln in der Liste stehen (höchstens neun Sekunden)
+    Private Shared Sub Erscheinen(fenster As Fenster, ParamArray ids As Integer())
+        For i = 1 To 30
+            Array.ForEach(ids, AddressOf Ansagen)
+            Threading.Thread.Sleep(300)
+            If ids.All(Function(id) Kacheln(fenster).Contains(id.ToString("00 000"))) Then Exit For
+        Next
+    End Sub
+
     <Fact>
     Public Sub Ein_Sender_im_Netz_erscheint_als_Kachel_und_die_Filter_des_Menues_wirken()
         File.Delete(Path.Combine(Fenster.Ordner, "PribeNix.json"))
         Using fenster As New Fenster
-            For i = 1 To 30
-                Ansagen(12345)
-                Threading.Thread.Sleep(300)
-                If Kacheln(fenster).Contains("12 345") Then Exit For
-            Next
+            Erscheinen(fenster, 12345)
             Assert.Equal({"12 345"}, Kacheln(fenster))
             Dim Filter = Function(text As String) fenster.Auf(Function() fenster.Form.ListenMenue.Items.OfType(Of ToolStripMenuItem).First(Function(p) p.Text = text))
             fenster.Form.Invoke(New MethodInvoker(Sub() Filter("Nur Favoriten").PerformClick()))
@@ -39,11 +44,7 @@ Public Class ListeTests
         File.Delete(datei)
         Using fenster As New Fenster
             Dim form = fenster.Form
-            For i = 1 To 30
-                Ansagen(12345) : Ansagen(23456)
-                Threading.Thread.Sleep(300)
-                If Kacheln(fenster).Length = 2 Then Exit For
-            Next
+            Erscheinen(fenster, 12345, 23456)
             Assert.Equal({"12 345", "23 456"}, Kacheln(fenster))
             Dim stern = Sub(kachel As Integer) form.Invoke(New MethodInvoker(Sub()
                                                                                   Dim symbole = GetType(PribeNix.Viewer_Form1).GetMethod("KachelSymbole", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, {form.Liste.GetItemRectangle(kachel)})
@@ -73,11 +74,7 @@ Public Class ListeTests
         File.WriteAllText(Path.Combine(Fenster.Ordner, "PribeNix.json"), $"{{""AufzeichnungOrdner"": ""{ordner}"", ""Passwoerter"": {{""12345"": ""geheim""}}}}")
         Using fenster As New Fenster
             Dim form = fenster.Form
-            For i = 1 To 30
-                Ansagen(12345)
-                Threading.Thread.Sleep(300)
-                If Kacheln(fenster).Contains("12 345") Then Exit For
-            Next
+            Erscheinen(fenster, 12345)
             ' Die Rückfrage wird beantwortet, während der Klick noch läuft; die Liste wird gleich danach gelesen,
             ' bevor die nächste Runde der lokalen Liste den noch sendenden Client wieder einträgt
             Dim frage = Threading.Tasks.Task.Run(Function() fenster.Antworten("Yes"))
